@@ -441,9 +441,10 @@ Public Class OM_IRBucketEnt
                     FieldCaption = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(FieldCaption & "|" & FieldCaption, objTTDepr.FNReadResource("P010", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", FieldCaption & " : " & strslabID, "")
                 End If
-                ' dsOM1 is the copy that gets inserted, so it needs the final ID as well as dsOM,
-                ' which builds the response.
+                ' dsOM1 is the copy that gets inserted and dsUna the one that gets queued, so both
+                ' need the final ID as well as dsOM, which builds the response.
                 dsOM1.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID") = strslabID
+                dsUna.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID") = strslabID
                 strScrMVal = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
                 ReturnDetl = objDAL.FnInsSlabInfo(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM1, StrErrMsg), AllowOverride)
                 StrErrMsg = ReturnDetl(1)

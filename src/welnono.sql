@@ -1,0 +1,55 @@
+-- Tables of the application's screens (the framework stand-in's own tables are in stubs/framework.sql).
+
+-- List items offered by the screens' lists, per purpose.
+CREATE TABLE GEN_tListItem (
+    Purpose TEXT NOT NULL,
+    ItemValue TEXT NOT NULL,
+    ItemText TEXT
+);
+
+-- Addresses per entity type (e.g. AUTH for the user who approved a record) and id.
+CREATE TABLE GEN_tAddress (
+    EntityType TEXT NOT NULL,
+    EntityID TEXT NOT NULL,
+    AddrType TEXT NOT NULL DEFAULT '',
+    AddrLine1 TEXT,
+    AddrLine2 TEXT,
+    City TEXT,
+    Country TEXT
+);
+
+-- Interest-rate buckets, and a copy of a row before each update or removal.
+CREATE TABLE ALM_tIRBktEnt (
+    IRBktID INTEGER PRIMARY KEY,
+    Purpose TEXT NOT NULL,
+    LowerLmtPerc REAL NOT NULL,
+    UpperLmtPerc REAL NOT NULL,
+    Description TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+CREATE TABLE ALM_tIRBktEntHist (
+    HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT,
+    IRBktID INTEGER,
+    Purpose TEXT,
+    LowerLmtPerc REAL,
+    UpperLmtPerc REAL,
+    Description TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
