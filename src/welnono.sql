@@ -53,3 +53,48 @@ CREATE TABLE ALM_tIRBktEntHist (
     LstApprvdBy TEXT,
     LstApprvdDt TEXT
 );
+
+-- Time buckets (lower and upper limits in years, months and days), and a copy of a row before
+-- each update or removal.
+CREATE TABLE ALM_tTimeBktEnt (
+    TimeBktID INTEGER PRIMARY KEY,
+    Purpose TEXT NOT NULL,
+    LowerLmtYrs INTEGER NOT NULL,
+    LowerLmtMns INTEGER NOT NULL,
+    LowerLmtDays INTEGER NOT NULL,
+    UpperLmtYrs INTEGER NOT NULL,
+    UpperLmtMns INTEGER NOT NULL,
+    UpperLmtDays INTEGER NOT NULL,
+    Description TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+
+CREATE TABLE ALM_tTimeBktEntHist (
+    HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT,
+    TimeBktID INTEGER,
+    Purpose TEXT,
+    LowerLmtYrs INTEGER,
+    LowerLmtMns INTEGER,
+    LowerLmtDays INTEGER,
+    UpperLmtYrs INTEGER,
+    UpperLmtMns INTEGER,
+    UpperLmtDays INTEGER,
+    Description TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);

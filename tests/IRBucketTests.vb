@@ -4,264 +4,35 @@ Imports WELNONO.ALM.OM
 ''' The interest-rate bucket screen, through OM_IRBucketEnt.
 ''' </summary>
 Public Class IRBucketTests
-    Private Const Mnu As String = "ALMIRBKT"
-    Private Const Tbl As String = "ALM_tIRBktEnt"
+    Inherits BucketScreenTests
 
-    Public Sub New()
-        FnFreshDatabase()
-    End Sub
+    Protected Overrides ReadOnly Property Mnu As String = "ALMIRBKT"
+    Protected Overrides ReadOnly Property Tbl As String = "ALM_tIRBktEnt"
+    Protected Overrides ReadOnly Property KeyCol As String = "IRBktID"
+    Protected Overrides ReadOnly Property UpperCol As String = "UpperLmtPerc"
+    Protected Overrides ReadOnly Property SeqPurpose As String = "IRBKT"
 
-    Private Shared Function FnReq(ByVal strTag As String, ByVal strUser As String, ByVal strID As String, ByVal strLower As String, ByVal strUpper As String,
-                                  Optional ByVal strPurpose As String = "DEP", Optional ByVal strHduPkID As String = "", Optional ByVal strBrID As String = "BR01") As String
-        Return FnRequest(Mnu, strTag, strUser, "<ALM_tIRBktEnt><IRBktID>" & strID & "</IRBktID><Purpose>" & strPurpose & "</Purpose><LowerLmtPerc>" & strLower &
-                         "</LowerLmtPerc><UpperLmtPerc>" & strUpper & "</UpperLmtPerc><Description/></ALM_tIRBktEnt><TBLCONTROL><OprBrID/></TBLCONTROL>" &
-                         "<TBLCONTROLDEF><HDU_PK_ID>" & strHduPkID & "</HDU_PK_ID></TBLCONTROLDEF><TBLOMTASK/>", strBrID)
+    Protected Overrides Function FnNewOM() As Object
+        Return New OM_IRBucketEnt()
     End Function
 
-    Private Shared Function FnSave(ByVal strTag As String, ByVal strUser As String, ByVal strID As String, ByVal strLower As String, ByVal strUpper As String,
-                                   Optional ByVal strPurpose As String = "DEP", Optional ByVal strHduPkID As String = "", Optional ByVal strBrID As String = "BR01") As String()
-        Return New OM_IRBucketEnt().FnSetToDB(FnReq(strTag, strUser, strID, strLower, strUpper, strPurpose, strHduPkID, strBrID), False)
+    Protected Overrides Function FnBucket(ByVal strID As String, ByVal strLower As String, ByVal strUpper As String, ByVal strPurpose As String) As String
+        Return "<ALM_tIRBktEnt><IRBktID>" & strID & "</IRBktID><Purpose>" & strPurpose & "</Purpose><LowerLmtPerc>" & strLower &
+               "</LowerLmtPerc><UpperLmtPerc>" & strUpper & "</UpperLmtPerc><Description/></ALM_tIRBktEnt>"
     End Function
 
-    Private Shared Function FnFetch(ByVal strTag As String, ByVal strID As String, Optional ByVal strHduPkID As String = "") As String()
-        Return New OM_IRBucketEnt().FnFetchFrmDB(FnReq(strTag, Maker, strID, "", "", "", strHduPkID))
+    Protected Overrides Function FnDescription(ByVal strLower As String, ByVal strUpper As String) As String
+        Return strLower & " - " & strUpper & " Percent"
     End Function
-
-    Private Shared Function FnStored(ByVal strID As String, ByVal strCol As String) As String
-        Return FnScalar("SELECT " & strCol & " FROM ALM_tIRBktEnt WHERE IRBktID = @0", strID)
-    End Function
-
-    <Fact>
-    Public Sub InitPage_FillsOprBrIDFromSession()
-        Dim arrRet As String() = New OM_IRBucketEnt().FnInitPage(FnReq("N", Maker, "", "", ""))
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("BR01", FnCell(arrRet(1), "TBLCONTROL", "OprBrID"))
-    End Sub
-
-    <Fact>
-    Public Sub FetchNew_ProposesNextIDOfSequence()
-        Assert.Equal("1", FnCell(FnFetch("N", "")(1), Tbl, "IRBktID"))
-        Assert.Equal("1", FnCell(FnFetch("N", "")(1), Tbl, "IRBktID"))
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Assert.Equal("2", FnCell(FnFetch("N", "")(1), Tbl, "IRBktID"))
-    End Sub
-
-    <Fact>
-    Public Sub FetchView_ShowsBucket_UnknownIDGivesV017()
-        FnSave("NC", Maker, "1", "2.5", "5")
-        Dim arrRet As String() = FnFetch("V", "1")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("2.5 - 5 Percent", FnCell(arrRet(1), Tbl, "Description"))
-        Assert.Equal("Approved", FnEntity(arrRet(1), "evRecStatus"))
-        arrRet = FnFetch("V", "9")
-        Assert.Equal("0", arrRet(0))
-        Assert.Equal({"V017"}, FnMsgIDs(arrRet(1)))
-    End Sub
-
-    <Fact>
-    Public Sub FetchModify_ShowsQueuedCopyWhenAChangeWaits_ElseTheRow()
-        FnSave("NC", Maker, "1", "0", "2.5")
-        FnNeedChecker(Mnu)
-        FnSave("NC", Maker, "2", "2.5", "5")
-        Assert.Equal("Approved", FnEntity(FnFetch("M", "1")(1), "evRecStatus"))
-        Dim arrRet As String() = FnFetch("M", "2")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("Awaiting approval", FnEntity(arrRet(1), "evRecStatus"))
-        Assert.Equal("N", FnCell(arrRet(1), Tbl, "APPROVE"))
-    End Sub
-
-    <Fact>
-    Public Sub FetchByHduPkID_LoadsDraftQueuedChangeAndHistoryRow()
-        FnSave("NF", Maker, "1", "1", "2")
-        Assert.Equal("1", FnCell(FnFetch("G", "1", FnScalar("SELECT HDU_PK_ID FROM FRW_tDraft"))(1), Tbl, "LowerLmtPerc"))
-
-        FnSave("NC", Maker, "1", "0", "2.5")
-        FnSave("MC", Maker, "1", "0", "3")
-        Dim arrRet As String() = FnFetch("H", "1", FnScalar("SELECT HDU_PK_ID FROM ALM_tIRBktEntHist"))
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("2.5", FnCell(arrRet(1), Tbl, "UpperLmtPerc"))
-
-        FnNeedChecker(Mnu)
-        FnSave("NC", Maker, "2", "3", "4")
-        arrRet = FnFetch("U", "2", FnScalar("SELECT HDU_PK_ID FROM FRW_tUnAuth"))
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("4", FnCell(arrRet(1), Tbl, "UpperLmtPerc"))
-
-        Assert.Equal({"V017"}, FnMsgIDs(FnFetch("U", "2", "99")(1)))
-        Assert.Equal({"V017"}, FnMsgIDs(FnFetch("G", "2", "")(1)))
-    End Sub
-
-    <Fact>
-    Public Sub SaveNew_AutoApprovedWithoutChecker_QueuedWithChecker()
-        Assert.Equal("-1", FnSave("NC", Maker, "1", "0", "2.5")(0))
-        Assert.Equal("Y", FnStored("1", "Approve"))
-        Assert.Equal("Auto", FnStored("1", "LstApprvdBy"))
-
-        FnNeedChecker(Mnu)
-        Assert.Equal("-1", FnSave("NC", Maker, "2", "2.5", "5")(0))
-        Assert.Equal("N", FnStored("2", "Approve"))
-        Assert.Equal("Y", FnStored("2", "SendToEdit"))
-        Assert.Equal("2.5 - 5 Percent", FnScalar("SELECT Description FROM FRW_tUnAuth WHERE MnuID = @0 AND ScrMVal = '2'", Mnu))
-    End Sub
-
-    <Fact>
-    Public Sub SaveNew_TakenIDIsReplacedAndReportedWithP010_AndQueuedUnderTheNewID()
-        FnSave("NC", Maker, "1", "0", "1")
-        FnNeedChecker(Mnu)
-        Dim arrRet As String() = FnSave("NC", Maker, "1", "1", "2")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Contains("P010", FnMsgIDs(arrRet(1)))
-        Assert.Equal("2", FnCell(arrRet(1), Tbl, "IRBktID"))
-
-        Assert.Equal("-1", FnSave("A", Checker, "2", "1", "2")(0))
-        Assert.Equal("1", FnStored("1", "UpperLmtPerc"))
-        Assert.Equal("Auto", FnStored("1", "LstApprvdBy"))
-        Assert.Equal("Y", FnStored("2", "Approve"))
-        Assert.Equal("1", FnStored("2", "LowerLmtPerc"))
-    End Sub
-
-    <Fact>
-    Public Sub Modify_WrittenWithoutChecker_QueuedWithChecker()
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "3")(0))
-        Assert.Equal("3", FnStored("1", "UpperLmtPerc"))
-        Assert.Equal("0 - 3 Percent", FnStored("1", "Description"))
-
-        FnNeedChecker(Mnu)
-        Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "4")(0))
-        Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "4.5")(0))
-        Assert.Equal("1", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth WHERE ScrMVal = '1'"))
-        Assert.Contains("<UpperLmtPerc>4.5</UpperLmtPerc>", FnScalar("SELECT ScrXML FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
-    Public Sub ModifyMissingBucket_FailsAndWritesNothing()
-        FnNeedChecker(Mnu)
-        Assert.Equal("0", FnSave("MC", Maker, "7", "0", "2")(0))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM ALM_tIRBktEntHist"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
-    Public Sub Drafts_SavedOverwrittenAndConfirmedWithTheDraftDeletedInOneTransaction()
-        Dim arrRet As String() = FnSave("NF", Maker, "1", "0", "2")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal({"P005"}, FnMsgIDs(arrRet(1)))
-        Dim strDraft As String = FnScalar("SELECT HDU_PK_ID FROM FRW_tDraft")
-        Assert.Equal("-1", FnSave("GF", Maker, "1", "0", "2.25", strHduPkID:=strDraft)(0))
-        Assert.Contains("2.25", FnScalar("SELECT DraftXML FROM FRW_tDraft"))
-
-        arrRet = FnSave("GC", Maker, "1", "0", "2.25", strHduPkID:="99")
-        Assert.Equal("0", arrRet(0))
-        Assert.Contains("P027", FnMsgIDs(arrRet(1)))
-        Assert.Equal("", FnStored("1", "IRBktID"))
-
-        Assert.Equal("-1", FnSave("GC", Maker, "1", "0", "2.25", strHduPkID:=strDraft)(0))
-        Assert.Equal("2.25", FnStored("1", "UpperLmtPerc"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tDraft"))
-    End Sub
-
-    <Fact>
-    Public Sub Approve_WritesTheQueuedValues_ApprovalByTheMakerRefusedWithV040()
-        FnNeedChecker(Mnu)
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Dim arrRet As String() = FnSave("A", Maker, "1", "0", "2.5")
-        Assert.Equal("0", arrRet(0))
-        Assert.Equal({"V040"}, FnMsgIDs(arrRet(1)))
-
-        arrRet = FnSave("A", Checker, "1", "0", "9")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal({"P003"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("2.5", FnStored("1", "UpperLmtPerc"))
-        Assert.Equal("Y", FnStored("1", "Approve"))
-        Assert.Equal("N", FnStored("1", "SendToEdit"))
-        Assert.Equal(Checker, FnStored("1", "LstApprvdBy"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
-    Public Sub Approve_NeedsEveryApprovalTheMenuAsks_FromTheEntrysBranch()
-        FnNeedChecker(Mnu, 2)
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Dim arrRet As String() = FnSave("A", Checker, "1", "0", "2.5", strBrID:="BR02")
-        Assert.Equal("0", arrRet(0))
-        Assert.Equal({"P008"}, FnMsgIDs(arrRet(1)))
-
-        arrRet = FnSave("A", Checker, "1", "0", "2.5")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal({"P014"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("N", FnStored("1", "Approve"))
-
-        Assert.Equal("-1", FnSave("A", "CHECKER2", "1", "0", "2.5")(0))
-        Assert.Equal("Y", FnStored("1", "Approve"))
-        Assert.Equal({"P007"}, FnMsgIDs(FnSave("A", Checker, "1", "0", "2.5")(1)))
-    End Sub
-
-    <Fact>
-    Public Sub Reject_RemovesTheQueuedChangeAndFlagsTheRow_WhichMayThenBeDeleted()
-        FnNeedChecker(Mnu)
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Dim strQueued As String = FnFetch("U", "1", FnScalar("SELECT HDU_PK_ID FROM FRW_tUnAuth"))(1)
-        Dim arrRet As String() = New OM_IRBucketEnt().FnSetToDB(FnNext(strQueued, "R", Checker), False)
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal({"P004"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("Y", FnStored("1", "Reject"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
-        Assert.Equal("Err006", FnMsgIDs(FnSave("R", Checker, "1", "0", "2.5")(1)).Last())
-
-        Assert.Equal("-1", New OM_IRBucketEnt().FnDeleteFrmDB(FnReq("D", Maker, "1", "0", "2.5"))(0))
-        Assert.Equal("", FnStored("1", "IRBktID"))
-    End Sub
 
     <Fact>
     Public Sub InvalidRecord_GivesOneMessagePerFault_AndWritesNothing()
         Dim arrRet As String() = FnSave("NC", Maker, "1", "abc", "150", strPurpose:="")
         Assert.Equal("0", arrRet(0))
         Assert.Equal({"V101", "V102", "V102"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal({"V103"}, FnMsgIDs(FnSave("NC", Maker, "1", "5", "2")(1)))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM ALM_tIRBktEnt"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tSeqGen"))
-    End Sub
-
-    <Fact>
-    Public Sub Overlap_WithAnotherBucketOfThePurposeRefused_NotWithTheOwnRowOrAnotherPurpose()
-        FnSave("NC", Maker, "1", "0", "2.5")
-        Assert.Equal("-1", FnSave("NC", Maker, "2", "2.5", "5")(0))
-        Dim arrRet As String() = FnSave("NC", Maker, "3", "2", "3")
-        Assert.Equal("0", arrRet(0))
-        Assert.Equal({"V104", "V104"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("-1", FnSave("NC", Maker, "3", "2", "3", strPurpose:="LOAN")(0))
-        Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "2")(0))
-    End Sub
-
-    <Fact>
-    Public Sub Delete_RemovesAnApprovedBucketAndItsQueuedChange_RefusesOneAwaitingACheckerWithV099()
-        FnSave("NC", Maker, "1", "0", "2.5")
-        FnNeedChecker(Mnu)
-        FnSave("MC", Maker, "1", "0", "3")
-        Dim arrRet As String() = New OM_IRBucketEnt().FnDeleteFrmDB(FnReq("D", Maker, "1", "0", "3"))
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal({"P002"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("", FnStored("1", "IRBktID"))
-        Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
-
-        FnSave("NC", Maker, "2", "3", "4")
-        arrRet = New OM_IRBucketEnt().FnDeleteFrmDB(FnReq("D", Maker, "2", "3", "4"))
-        Assert.Equal("0", arrRet(0))
-        Assert.Equal({"V099"}, FnMsgIDs(arrRet(1)))
-        Assert.Equal("2", FnStored("2", "IRBktID"))
-        Assert.Equal("1", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
-    Public Sub UIEventEchoesTheRequest_ListItemsComeByPurpose()
-        Dim arrRet As String() = New OM_IRBucketEnt().FnCallFrmUIEvent(FnReq("M", Maker, "5", "1", "2"), "LowerLmtPerc", "Change")
-        Assert.Equal("-1", arrRet(0))
-        Assert.Equal("5", FnCell(arrRet(1), Tbl, "IRBktID"))
-
-        FnQuery("INSERT INTO GEN_tListItem (Purpose, ItemValue, ItemText) VALUES ('SLAB', 'DEP', 'Deposits')")
-        Dim strList As String = New OM_IRBucketEnt().FnRtnListItem("SLAB", FnReq("", Maker, "", "", ""))
-        Assert.Equal("DEP", XElement.Parse(strList).Element("ListItem").Element("Value").Value)
-        Assert.False(XElement.Parse(New OM_IRBucketEnt().FnRtnListItem("NONE", FnReq("", Maker, "", "", ""))).Element("ListItem").HasElements)
+        Assert.Equal({"V103"}, FnMsgIDs(FnSave("NC", Maker, "1", "5", "2.5")(1)))
+        Assert.Equal("-1", FnSave("NC", Maker, "1", "2.5", "5")(0))
+        Assert.Equal("2.5 - 5 Percent", FnStored("1", "Description"))
+        Assert.Equal("1", FnScalar("SELECT COUNT(*) FROM ALM_tIRBktEnt"))
     End Sub
 End Class

@@ -519,9 +519,10 @@ Public Class OM_TimeBucketEnt
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", strMsg & " : " & strslabID, "")
 
                 End If
-                ' dsTmp was copied before the ID was corrected, so it must be updated separately
-                ' from dsOM.
+                ' dsTmp and the queued dsUna were copied before the ID was corrected, so they must
+                ' be updated separately from dsOM.
                 dsTmp.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID") = strslabID
+                dsUna.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID") = strslabID
 
                 ' Refreshed because the queue insert keys on strScrMVal.
                 strScrMVal = dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID")
