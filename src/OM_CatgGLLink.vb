@@ -646,13 +646,14 @@ Public Class OM_CatgGLLink
                         'Checks if record is present in unauth if strmode is modify
                         StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
-                        ' With no unauth entry, the screen goes back as entered and is reported as
-                        ' "-1".
+                        ' With no unauth entry, the stored links are loaded. With none stored either,
+                        ' the screen goes back as entered and is reported as "-1".
                         If StrLclRet(0) = "0" Then
 
                             Dim strGB As String
 
                             strGB = "N"
+                            StrLclRet = objdal.FuncSelCataData(struniqueid, strcatapurp, strCataID)
                             If StrLclRet(0) = "-1" Then
                                 dssel = objtll.FnXMLToDS(StrLclRet(1), "")
                                 dssel.DataSetName = "Newdataset"
@@ -785,6 +786,7 @@ Public Class OM_CatgGLLink
                 dss1 = New DataSet
                 Dim strGB As String
                 strGB = "Y"
+                StrLclRet = objdal.FuncSelCataData(struniqueid, strcatapurp, strCataID)
 
                 If StrLclRet(0) = "-1" Then
 

@@ -98,3 +98,37 @@ CREATE TABLE ALM_tTimeBktEntHist (
     LstApprvdBy TEXT,
     LstApprvdDt TEXT
 );
+
+-- Categories of GL heads per category purpose, and the GL heads linked to each.
+CREATE TABLE FAS_tGLCatgMst (
+    CatgPurpId TEXT NOT NULL,
+    CatgId TEXT NOT NULL,
+    CatgName TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (CatgPurpId, CatgId)
+);
+
+CREATE TABLE FAS_tGLCatgHeadLnk (
+    CatgPurpId TEXT NOT NULL,
+    CatgId TEXT NOT NULL,
+    GLHeadID TEXT NOT NULL,
+    GrdRecStatus TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    CrtdBy TEXT,
+    CrtdDt TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (CatgPurpId, CatgId, GLHeadID)
+);

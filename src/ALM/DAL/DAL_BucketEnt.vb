@@ -15,6 +15,7 @@ Public MustInherit Class DAL_BucketEnt
     Private objXMLMsg As New clsXMLMessage
     Private objTTDepr As New StrManip
     Private objBSyGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
+    Private objRows As New DAL_Rows
 
     ''' <param name="strScreenColumns">The columns that the screen shows, as a select list.</param>
     Protected Sub New(ByVal strTableName As String, ByVal strKeyColumn As String, ByVal strScreenColumns As String)
@@ -32,11 +33,9 @@ Public MustInherit Class DAL_BucketEnt
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, StrErrMsg)
         Dim strLang As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
         Dim dr As DataRow = ds.Tables(0).Rows(0)
-        If FnRowExists(strUnqID, dr(strKeyCol)) Then Return FnResult("0", StrErrMsg, "V105", strLang, strKeyCol)
-        Dim lstCols As List(Of String) = FnCarriedCols(strUnqID, dr)
-        objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", lstCols) & ") VALUES (" &
-                                String.Join(", ", lstCols.Select(Function(c, i) "@" & i)) & ")", lstCols.Select(Function(c) dr(c)).ToArray())
-        Return FnResult("-1", StrErrMsg, "P001", strLang, "")
+        If FnRowExists(strUnqID, dr(strKeyCol)) Then Return objRows.FnResult("0", StrErrMsg, "V105", strLang, strKeyCol)
+        objRows.FnInsertRow(strUnqID, strTable, dr)
+        Return objRows.FnResult("-1", StrErrMsg, "P001", strLang)
     End Function
 
     ''' <summary>
@@ -49,20 +48,15 @@ Public MustInherit Class DAL_BucketEnt
         Dim strLang As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
         Dim dr As DataRow = ds.Tables(0).Rows(0)
         Dim objID As Object = dr(strKeyCol)
-        If Not FnRowExists(strUnqID, objID) Then Return FnResult("0", StrErrMsg, "V017", strLang, "")
-        Dim strAllCols As String = String.Join(", ", FnTableCols(strUnqID))
+        If Not FnRowExists(strUnqID, objID) Then Return objRows.FnResult("0", StrErrMsg, "V017", strLang)
+        Dim strAllCols As String = String.Join(", ", objRows.FnTableCols(strUnqID, strTable))
         objTxn.FuncExecNonQuery(strUnqID, "INSERT INTO " & strTable & "Hist (" & strAllCols & ") SELECT " & strAllCols & " FROM " & strTable & " WHERE " & strKeyCol & " = @0", objID)
         If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "D" Then
             objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & strTable & " WHERE " & strKeyCol & " = @0", objID)
-            Return FnResult("-1", StrErrMsg, "P002", strLang, "")
+            Return objRows.FnResult("-1", StrErrMsg, "P002", strLang)
         End If
-        Dim lstCols As List(Of String) = FnCarriedCols(strUnqID, dr)
-        lstCols.RemoveAll(Function(c) String.Equals(c, strKeyCol, StringComparison.OrdinalIgnoreCase))
-        If lstCols.Count > 0 Then
-            objTxn.FuncExecNonQuery(strUnqID, "UPDATE " & strTable & " SET " & String.Join(", ", lstCols.Select(Function(c, i) c & " = @" & (i + 1))) &
-                                    " WHERE " & strKeyCol & " = @0", {objID}.Concat(lstCols.Select(Function(c) dr(c))).ToArray())
-        End If
-        Return FnResult("-1", StrErrMsg, "P001", strLang, "")
+        objRows.FnUpdateRow(strUnqID, strTable, dr, strKeyCol)
+        Return objRows.FnResult("-1", StrErrMsg, "P001", strLang)
     End Function
 
     ''' <summary>
@@ -111,22 +105,6 @@ Public MustInherit Class DAL_BucketEnt
 
     Private Function FnRowExists(ByVal strUnqID As String, ByVal objID As Object) As Boolean
         Return objTxn.FuncExecQuery(strUnqID, "SELECT 1 FROM " & strTable & " WHERE " & strKeyCol & " = @0", objID).Tables(0).Rows.Count > 0
-    End Function
-
-    Private Function FnTableCols(ByVal strUnqID As String) As List(Of String)
-        Return objTxn.FuncExecQuery(strUnqID, "SELECT name FROM pragma_table_info(@0)", strTable).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
-    End Function
-
-    ''' <summary>
-    ''' The table's columns that the row carries a value for.
-    ''' </summary>
-    Private Function FnCarriedCols(ByVal strUnqID As String, ByVal dr As DataRow) As List(Of String)
-        Return FnTableCols(strUnqID).Where(Function(c) dr.Table.Columns.Contains(c) AndAlso Not IsDBNull(dr(c))).ToList()
-    End Function
-
-    Private Function FnResult(ByVal strStatus As String, ByVal StrErrMsg As String, ByVal strMsgID As String, ByVal strLang As String, ByVal strParam As String) As String()
-        Dim strText As String = clsXMLMessage.FnAssgnMsgParam(strParam, objTTDepr.FNReadResource(strMsgID, strLang, "MSG"))
-        Return {strStatus, objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgID, If(strStatus = "-1", "PROCESS", "Error"), strText, strParam)}
     End Function
 End Class
 End Namespace
