@@ -662,6 +662,7 @@ Public Class OM_IRTimeALMBucket
                 Dim strAuthreqd As String
 
                 strAuthreqd = "Y"
+                StrLclRet = objdal.FuncSelCataData(struniqueid, strcatg, strbrid, strprid, strCataID, strAsondt)
                 If StrLclRet(0) = "-1" Then
                     dssel = objtll.FnXMLToDS(StrLclRet(1), "")
                     dssel.DataSetName = "Newdataset"

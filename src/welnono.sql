@@ -132,3 +132,35 @@ CREATE TABLE FAS_tGLCatgHeadLnk (
     LstApprvdDt TEXT,
     PRIMARY KEY (CatgPurpId, CatgId, GLHeadID)
 );
+
+-- ALM data: an amount per time and IR bucket for a category, branch, product and as-on date.
+CREATE TABLE ALM_tTimeBktData (
+    CatgPurpId TEXT NOT NULL,
+    CataID TEXT NOT NULL,
+    BrID TEXT NOT NULL,
+    PrdID TEXT NOT NULL,
+    AsOnDate TEXT NOT NULL,
+    TimeBktID INTEGER NOT NULL,
+    IRBktID INTEGER NOT NULL,
+    Amount REAL,
+    GrdRecStatus TEXT,
+    Approve TEXT,
+    Reject TEXT,
+    SendToEdit TEXT,
+    LstModBy TEXT,
+    LstModDt TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT,
+    PRIMARY KEY (CatgPurpId, CataID, BrID, PrdID, AsOnDate, TimeBktID, IRBktID)
+);
+
+-- The branch and product masters belong to other modules of the application; they ship empty.
+CREATE TABLE GEN_tBrMst (
+    BrID TEXT PRIMARY KEY,
+    BrName TEXT
+);
+
+CREATE TABLE GEN_tPrdMst (
+    PrdID TEXT PRIMARY KEY,
+    PrdDesc TEXT
+);

@@ -52,8 +52,11 @@ Public MustInherit Class BL_Screen
         Return Double.TryParse(strValue, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dblValue)
     End Function
 
-    Protected Function FnCaption(ByVal strField As String) As String
-        Return clsXMLMessage.FnReadCaption(ScrCaptnSchema, strTable, strField)
+    ''' <summary>
+    ''' The caption of a field of the screen's first table, or of the table named.
+    ''' </summary>
+    Protected Function FnCaption(ByVal strField As String, Optional ByVal strTableName As String = Nothing) As String
+        Return clsXMLMessage.FnReadCaption(ScrCaptnSchema, If(strTableName, strTable), strField)
     End Function
 
     ''' <summary>
