@@ -164,3 +164,30 @@ CREATE TABLE GEN_tPrdMst (
     PrdID TEXT PRIMARY KEY,
     PrdDesc TEXT
 );
+
+-- Results of the ALM calculation per branch and as-on date: the sum of the approved amounts per
+-- category purpose and time bucket, IR bucket, or both.
+CREATE TABLE ALM_tTimeBktRslt (
+    BrID TEXT NOT NULL,
+    AsOnDate TEXT NOT NULL,
+    CatgPurpId TEXT NOT NULL,
+    TimeBktID INTEGER NOT NULL,
+    Amount REAL
+);
+
+CREATE TABLE ALM_tIRBktRslt (
+    BrID TEXT NOT NULL,
+    AsOnDate TEXT NOT NULL,
+    CatgPurpId TEXT NOT NULL,
+    IRBktID INTEGER NOT NULL,
+    Amount REAL
+);
+
+CREATE TABLE ALM_tIRTimeBktRslt (
+    BrID TEXT NOT NULL,
+    AsOnDate TEXT NOT NULL,
+    CatgPurpId TEXT NOT NULL,
+    TimeBktID INTEGER NOT NULL,
+    IRBktID INTEGER NOT NULL,
+    Amount REAL
+);

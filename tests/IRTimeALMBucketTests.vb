@@ -3,7 +3,7 @@
 ''' 1-2 and IR buckets 1-2, branch BR01, product SAV and category ASSET/C1.
 ''' </summary>
 Public Class IRTimeALMBucketTests
-    Private Const Mnu As String = "ALMTBKTDATA"
+    Friend Const Mnu As String = "ALMTBKTDATA"
     Private Const Hdr As String = "ALM_tTimeBktData"
     Private Shared ReadOnly Row1() As String = {"1", "1", "100"}
     Private Shared ReadOnly Row2() As String = {"2", "1", "250.5"}
