@@ -1,30 +1,12 @@
-Imports TTDataAccess.FRW.TTDataAccess
-Imports WELNONOFRW.FRW.TTDeveloper
-Imports WELNONOFRW.FRW.TTXMLMessage
-
 ''' <summary>
 ''' The category master FAS_tGLCatgMst and its GL head links FAS_tGLCatgHeadLnk, one link row per
 ''' grid row of TBLCONTROL.CatgHeadLnk_GrdXml. The writes return {status, the message XML they
-''' were given plus their own message}. The message is read without ScrXmlSchema, since the flag
-''' and audit columns that the OM adds are not part of the screen's schema.
+''' were given plus their own message}.
 ''' </summary>
 Public Class DAL_CatGLLink
-    Private Shared ReadOnly KeyCols As String() = {"CatgPurpId", "CatgId"}
-    Private _ScrXmlSchema As String
-    Private objTxn As New DAComCon
-    Private objXMLMsg As New clsXMLMessage
-    Private objTTDepr As New StrManip
-    Private objBSyGen As New WELNONOGEN.clsWELNONOGEN
-    Private objRows As New ALM.DAL.DAL_Rows
+    Inherits ALM.DAL.DAL_Screen
 
-    Public Property ScrXmlSchema() As String
-        Get
-            Return _ScrXmlSchema
-        End Get
-        Set(ByVal value As String)
-            _ScrXmlSchema = value
-        End Set
-    End Property
+    Private Shared ReadOnly KeyCols As String() = {"CatgPurpId", "CatgId"}
 
     ''' <summary>
     ''' Inserts the category and its link rows with the flags that the message carries (strapp,

@@ -1,31 +1,12 @@
-Imports TTDataAccess.FRW.TTDataAccess
-Imports WELNONOFRW.FRW.TTDeveloper
-Imports WELNONOFRW.FRW.TTXMLMessage
-
 ''' <summary>
 ''' ALM data: ALM_tTimeBktData holds one row per grid row of TBLCONTROL.GrdTimeBkt_GrdXml (an
 ''' amount per time and IR bucket) under the key CatgPurpId, CataID, BrID, PrdID, AsOnDate. The
-''' writes return {status, the message XML they were given plus their own message}. The message is
-''' read without ScrXmlSchema, since the flag and audit columns that the OM adds are not part of
-''' the screen's schema.
+''' writes return {status, the message XML they were given plus their own message}.
 ''' </summary>
 Public Class DAL_IRTimeALMBucket
-    Private Shared ReadOnly KeyCols As String() = {"CatgPurpId", "CataID", "BrID", "PrdID", "AsOnDate"}
-    Private _ScrXmlSchema As String
-    Private objTxn As New DAComCon
-    Private objXMLMsg As New clsXMLMessage
-    Private objTTDepr As New StrManip
-    Private objBSyGen As New WELNONOGEN.clsWELNONOGEN
-    Private objRows As New ALM.DAL.DAL_Rows
+    Inherits ALM.DAL.DAL_Screen
 
-    Public Property ScrXmlSchema() As String
-        Get
-            Return _ScrXmlSchema
-        End Get
-        Set(ByVal value As String)
-            _ScrXmlSchema = value
-        End Set
-    End Property
+    Private Shared ReadOnly KeyCols As String() = {"CatgPurpId", "CataID", "BrID", "PrdID", "AsOnDate"}
 
     ''' <summary>
     ''' strAuthFlag "Y": the change goes to a checker, so the key's stored rows are only marked

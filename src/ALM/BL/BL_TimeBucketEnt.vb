@@ -6,26 +6,14 @@ Namespace ALM.BL
 Public Class BL_TimeBucketEnt
     Inherits BL_BucketEnt
 
-    Private Const LowerSpan As String = "(LowerLmtYrs * 360 + LowerLmtMns * 30 + LowerLmtDays)"
-    Private Const UpperSpan As String = "(UpperLmtYrs * 360 + UpperLmtMns * 30 + UpperLmtDays)"
-
     Public Sub New()
-        MyBase.New("ALM_tTimeBktEnt", "TimeBktID")
+        MyBase.New("ALM_tTimeBktEnt", "TimeBktID", "(LowerLmtYrs * 360 + LowerLmtMns * 30 + LowerLmtDays)", "(UpperLmtYrs * 360 + UpperLmtMns * 30 + UpperLmtDays)")
     End Sub
 
     ''' <summary>
-    ''' Purpose given; the six limits whole numbers of 0 or more; the lower span shorter than the
-    ''' upper one; the span [lower, upper) overlaps no other bucket of the same Purpose (on a
-    ''' modify, MC, the bucket's own stored row is not another one).
+    ''' The six limits whole numbers of 0 or more; the lower span shorter than the upper one.
     ''' </summary>
-    Public Overrides Function FnRecordValdtion(ByVal strUnqID As String, ByVal XMLStr As String) As String()
-        Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing, StrErrMsg As String = ""
-        objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, StrErrMsg, ScrXmlSchema)
-        Dim strLang As String = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-        Dim strMsgsIn As String = StrErrMsg
-        Dim dr As DataRow = ds.Tables(strTable).Rows(0)
-        Dim strPurpose As String = FnCell(dr, "Purpose")
-        If strPurpose = "" Then StrErrMsg = FnFault(StrErrMsg, "V101", strLang, FnCaption("Purpose"))
+    Protected Overrides Function FnLimits(ByVal dr As DataRow, ByVal strLang As String, ByRef StrErrMsg As String, ByRef dblLower As Double, ByRef dblUpper As Double) As Boolean
         Dim lngSpan(1) As Long
         Dim blnSpans As Boolean = True
         For Each strLimit In {"Lower", "Upper"}
@@ -39,19 +27,12 @@ Public Class BL_TimeBucketEnt
                 End If
             Next
         Next
-        If blnSpans Then
-            If lngSpan(0) >= lngSpan(1) Then
-                StrErrMsg = FnFault(StrErrMsg, "V107", strLang)
-            ElseIf strPurpose <> "" Then
-                Dim dtOverlap As DataTable = objTxn.FuncExecQuery(strUnqID, "SELECT TimeBktID FROM ALM_tTimeBktEnt WHERE Purpose = @0 AND TimeBktID <> @1 AND " &
-                                                                  LowerSpan & " < @3 AND @2 < " & UpperSpan, strPurpose, FnOwnID(ColnEntVar, dr), lngSpan(0), lngSpan(1)).Tables(0)
-                For Each drOverlap As DataRow In dtOverlap.Rows
-                    StrErrMsg = FnFault(StrErrMsg, "V104", strLang, CStr(drOverlap(0)))
-                Next
-            End If
-        End If
-        If StrErrMsg <> strMsgsIn Then Return {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)}
-        Return {"-1", XMLStr}
+        If Not blnSpans Then Return False
+        dblLower = lngSpan(0)
+        dblUpper = lngSpan(1)
+        If dblLower < dblUpper Then Return True
+        StrErrMsg = FnFault(StrErrMsg, "V107", strLang)
+        Return False
     End Function
 End Class
 End Namespace
