@@ -132,9 +132,11 @@ Public Class OM_CatgGLLink
                 objbl.ScrXmlSchema = _ScrXmlSchema
                 objbl.ScrXmlCaption = _ScrXmlCaption
                 If strmode = "NC" Or strmode = "GC" Then
-                    ' Only dsom receives the sequence-checked id. Validation and the returned
-                    ' screen XML use ds, which keeps the entered CatgId.
-                    dsom.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId") = FuncSetCataID(struniqueid, ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId"), "CataPurp", strcatapurp)
+                    ' The sequence-checked id goes to dsom, which is stored, to ds, which is
+                    ' validated, returned and queued, and to the queue key.
+                    ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId") = FuncSetCataID(struniqueid, ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId"), "CataPurp", strcatapurp)
+                    dsom.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId") = ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId")
+                    strScrMnVal = strcatapurp + "|" + ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgId")
 
                 End If
                 ' "0" returns the validation errors. "-1" takes the insert path below and "1"
@@ -656,6 +658,7 @@ Public Class OM_CatgGLLink
                             StrLclRet = objdal.FuncSelCataData(struniqueid, strcatapurp, strCataID)
                             If StrLclRet(0) = "-1" Then
                                 dssel = objtll.FnXMLToDS(StrLclRet(1), "")
+                                ds.Tables("FAS_tGLCatgMst").Rows(0).Item("CatgName") = dssel.Tables(0).Rows(0).Item("CatgName")
                                 dssel.DataSetName = "Newdataset"
                                 dssel.Tables(0).TableName = "ITEMDET"
                                 ds.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnXMLInAttrFrmt(dssel)

@@ -1,6 +1,7 @@
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.CBS_Config
 Imports WELNONOFRW.FRW.TTDeveloper
+Imports WELNONOFRW.FRW.TTUnAuthorized
 
 Namespace DAL_WELNONO
 ''' <summary>
@@ -11,6 +12,7 @@ Public Class clsWELNONO
     Private objBConfg As New CBS_Config
     Private objTTDepr As New StrManip
     Private objBSyGen As New WELNONOGEN.clsWELNONOGEN
+    Private objUnAuth As New TTUnAuthorized
 
     ''' <summary>
     ''' Nothing to prepare: the list lookup opens its own connection.
@@ -36,10 +38,13 @@ Public Class clsWELNONO
 
     ''' <summary>
     ''' Puts the record's status text, in the user's language, into the entity value evRecStatus:
-    ''' sent to edit (S003), approved (S001) or awaiting approval (S002).
+    ''' awaiting approval (S002) while the approval queue holds a change of the record in the
+    ''' branch, else from the flags: sent to edit (S003), approved (S001) or awaiting approval
+    ''' (S002). Runs on the connection that the caller opened under its key.
     ''' </summary>
     Public Sub FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByRef colnEntVar() As Collection, ByVal strOprtn As String, ByVal strBrID As String, ByVal strApprove As String, ByVal strSendToEdit As String)
-        Dim strID As String = If(strSendToEdit = "Y", "S003", If(strApprove = "Y", "S001", "S002"))
+        Dim strID As String = If(objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strBrID)(0) = "-1", "S002",
+                                 If(strSendToEdit = "Y", "S003", If(strApprove = "Y", "S001", "S002")))
         objBSyGen.FnChngEntColValues(colnEntVar, "evRecStatus", objTTDepr.FNReadResource(strID, strLang, "MSG"))
     End Sub
 End Class

@@ -74,6 +74,7 @@ Public MustInherit Class BucketScreenTests
         FnNeedChecker(Mnu)
         FnSave("NC", Maker, "2", "2", "5")
         Assert.Equal("Approved", FnEntity(FnFetch("M", "1")(1), "evRecStatus"))
+        Assert.Equal("Awaiting approval", FnEntity(FnFetch("V", "2")(1), "evRecStatus"))
         Dim arrRet As String() = FnFetch("M", "2")
         Assert.Equal("-1", arrRet(0))
         Assert.Equal("Awaiting approval", FnEntity(arrRet(1), "evRecStatus"))
@@ -142,6 +143,11 @@ Public MustInherit Class BucketScreenTests
         Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "5")(0))
         Assert.Equal("1", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth WHERE ScrMVal = '1'"))
         Assert.Contains("<" & UpperCol & ">5</" & UpperCol & ">", FnScalar("SELECT ScrXML FROM FRW_tUnAuth"))
+        Assert.Equal("3", FnStored("1", UpperCol))
+        Assert.Equal(FnDescription("0", "3"), FnStored("1", "Description"))
+        Assert.Equal("-1", FnSave("A", Checker, "1", "0", "3")(0))
+        Assert.Equal("5", FnStored("1", UpperCol))
+        Assert.Equal(FnDescription("0", "5"), FnStored("1", "Description"))
     End Sub
 
     <Fact>
@@ -208,14 +214,17 @@ Public MustInherit Class BucketScreenTests
     End Sub
 
     <Fact>
-    Public Sub Reject_RemovesTheQueuedChangeAndFlagsTheRow_WhichMayThenBeDeleted()
-        FnNeedChecker(Mnu)
+    Public Sub Reject_RemovesTheQueuedChangeAndFlagsTheRow_WhichKeepsItsValuesAndMayThenBeDeleted()
         FnSave("NC", Maker, "1", "0", "2")
+        FnNeedChecker(Mnu)
+        FnSave("MC", Maker, "1", "0", "3")
         Dim strQueued As String = FnFetch("U", "1", FnScalar("SELECT HDU_PK_ID FROM FRW_tUnAuth"))(1)
         Dim arrRet As String() = FnNewOM().FnSetToDB(FnNext(strQueued, "R", Checker), False)
         Assert.Equal("-1", arrRet(0))
         Assert.Equal({"P004"}, FnMsgIDs(arrRet(1)))
         Assert.Equal("Y", FnStored("1", "Reject"))
+        Assert.Equal("2", FnStored("1", UpperCol))
+        Assert.Equal(FnDescription("0", "2"), FnStored("1", "Description"))
         Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FRW_tUnAuth"))
         Assert.Equal("Err006", FnMsgIDs(FnSave("R", Checker, "1", "0", "2")(1)).Last())
 

@@ -60,13 +60,16 @@ Public Class CatgGLLinkTests
         Dim arrRet As String() = FnFetch("M", "1")
         Assert.Equal("-1", arrRet(0))
         Assert.Equal({"H1", "H2"}, FnHeads(arrRet(1)))
+        Assert.Equal("Loans", FnCell(arrRet(1), Mst, "CatgName"))
         Assert.Equal("Approved", FnEntity(arrRet(1), "evRecStatus"))
+        Assert.Equal("-1", New OM_CatgGLLink().FnSetToDB(FnNext(arrRet(1), "MC"))(0))
 
         FnNeedChecker(Mnu)
         FnSave("MC", Maker, "1", {"H3"})
         arrRet = FnFetch("M", "1")
         Assert.Equal({"H3"}, FnHeads(arrRet(1)))
         Assert.Equal("Awaiting approval", FnEntity(arrRet(1), "evRecStatus"))
+        Assert.Equal("Awaiting approval", FnEntity(FnFetch("V", "1")(1), "evRecStatus"))
     End Sub
 
     <Fact>
@@ -188,11 +191,17 @@ Public Class CatgGLLinkTests
     End Sub
 
     <Fact>
-    Public Sub InvalidRecord_GivesOneMessagePerFault_AndWritesNothing()
+    Public Sub InvalidRecord_GivesOneMessagePerFault_AndWritesNothing_TheCorrectedOneIsQueuedUnderItsStoredCatgId()
+        FnNeedChecker(Mnu)
         Dim arrRet As String() = FnSave("NC", Maker, "1", {"H1", "H1"}, "")
         Assert.Equal("0", arrRet(0))
         Assert.Equal({"V101", "V109"}, FnMsgIDs(arrRet(1)))
         Assert.Equal({"V108"}, FnMsgIDs(FnSave("NC", Maker, "1", {})(1)))
         Assert.Equal("0", FnScalar("SELECT COUNT(*) FROM FAS_tGLCatgMst"))
+
+        Dim strID As String = FnCell(FnSave("NC", Maker, "1", {"H1"})(1), Mst, "CatgId")
+        Assert.Equal(FnScalar("SELECT CatgId FROM FAS_tGLCatgMst"), strID)
+        Assert.Equal("-1", FnSave("A", Checker, strID, {"H1"})(0))
+        Assert.Equal("Y", FnScalar("SELECT Approve FROM FAS_tGLCatgMst"))
     End Sub
 End Class

@@ -40,7 +40,9 @@ Public MustInherit Class DAL_BucketEnt
 
     ''' <summary>
     ''' Copies the stored row into the history table, then writes the columns that the message's
-    ''' first row carries; with evOprtnTag "D" it removes the row instead. No such row gives "0".
+    ''' first row carries; with evOprtnTag "D" it removes the row instead. A row that does not
+    ''' approve (Approve other than "Y": MC awaiting a checker, R) writes only its flag and audit
+    ''' columns, so the bucket keeps its values until A writes the queued ones. No such row gives "0".
     ''' </summary>
     Public Function FnUPDSlabInfo(ByVal strUnqID As String, ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing, StrErrMsg As String = ""
@@ -54,6 +56,11 @@ Public MustInherit Class DAL_BucketEnt
         If objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "D" Then
             objTxn.FuncExecNonQuery(strUnqID, "DELETE FROM " & strTable & " WHERE " & strKeyCol & " = @0", objID)
             Return objRows.FnResult("-1", StrErrMsg, "P002", strLang)
+        End If
+        If Not (dr.Table.Columns.Contains("Approve") AndAlso ("" & dr("Approve")) = "Y") Then
+            For Each dc As DataColumn In dr.Table.Columns
+                If Not {strKeyCol, "SendToEdit", "Reject", "LstModBy", "LstModDt"}.Contains(dc.ColumnName, StringComparer.OrdinalIgnoreCase) Then dr(dc) = DBNull.Value
+            Next
         End If
         objRows.FnUpdateRow(strUnqID, strTable, dr, strKeyCol)
         Return objRows.FnResult("-1", StrErrMsg, "P001", strLang)
