@@ -251,6 +251,7 @@ Public Class OM_CatgGLLink
                         ' Read before the transaction so the deleted-rows value can be replaced
                         ' further down.
                         strDelRows = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows")
+                        dsGB = objtll.FnXMLToDS(strDelRows, "")
                         FnAssignToDS(dsom, "LSTMODDT", strDatetime)
                         FnAssignToDS(dsom, "LSTMODBY", strCrtdBy)
                         FnAssignToDS(dsGrdDtls, "LSTMODDT", strDatetime)
@@ -273,13 +274,13 @@ Public Class OM_CatgGLLink
                             FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
 
                             If Not strDelRows = "" Then
-                                ' dsGB is created empty at the start of this method and nothing
-                                ' here fills it.
+                                ' dsGB holds the deleted rows read above.
                                 dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsGB)
                             End If
 
                             'Making Grid data in Attribute format
                             ds.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
+                            dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
 
                             ' The DAL takes these flags by position. Here it receives "N","Y"; the
                             ' pending path passes "Y","N", reject passes "R","N" and approve
@@ -500,6 +501,7 @@ Public Class OM_CatgGLLink
                     FnAssignToDS(dsom, "SendToEdit", "N")
 
                     strDelRows = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows")
+                    dsGB = objtll.FnXMLToDS(strDelRows, "")
 
                     strGrdDtls = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml")
                     dsGrdDtls = objtll.FnXMLToDS(strGrdDtls, "")
@@ -524,9 +526,9 @@ Public Class OM_CatgGLLink
                     strunauth = "Y"
                     StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strapp, strunauth)
                     If StrLclRet(0) = "-1" Then
-                        ' Runs only after the master update succeeds. Its own result is not
-                        ' checked and does not affect the commit.
-                        objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
+                        ' Runs only after the master update succeeds. A failure rolls back the
+                        ' update too.
+                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
                     End If
 

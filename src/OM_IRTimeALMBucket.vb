@@ -153,6 +153,7 @@ Public Class OM_IRTimeALMBucket
 
                     dsGrdTp = dsGrdDtls.Copy
                     strDelrow = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows")
+                    dsgrddtl = objtll.FnXMLToDS(strDelrow, "")
 
                     ' Audit values go to both the header and the grid, so rows carry who changed
                     ' them and when.
@@ -179,6 +180,7 @@ Public Class OM_IRTimeALMBucket
                         FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
                         If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsgrddtl)
                         ds.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
+                        dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
 
                         StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strsenttoedit)
                     Else
@@ -381,6 +383,7 @@ Public Class OM_IRTimeALMBucket
                     FnAssignToDS(dsom, "Reject", "N")
                     FnAssignToDS(dsom, "SendToEdit", "N")
                     strDelrow = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows")
+                    dsgrddtl = objtll.FnXMLToDS(strDelrow, "")
 
                     strGrdDtls = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml")
                     dsGrdDtls = objtll.FnXMLToDS(strGrdDtls, "")
@@ -403,7 +406,7 @@ Public Class OM_IRTimeALMBucket
                     ' The pending record is removed only after the data write succeeds. Both run
                     ' in one transaction, so a rollback keeps the pending record.
                     If StrLclRet(0) = "-1" Then
-                        objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
+                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     End If
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"

@@ -137,6 +137,7 @@ Public MustInherit Class BucketScreenTests
         Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "3")(0))
         Assert.Equal("3", FnStored("1", UpperCol))
         Assert.Equal(FnDescription("0", "3"), FnStored("1", "Description"))
+        Assert.Equal("N", FnEntity(FnFetch("V", "1")(1), "evRecModifiedStatus"))
 
         FnNeedChecker(Mnu)
         Assert.Equal("-1", FnSave("MC", Maker, "1", "0", "4")(0))

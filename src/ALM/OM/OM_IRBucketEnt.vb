@@ -470,7 +470,7 @@ Public Class OM_IRBucketEnt
                 ReturnDetl = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If ReturnDetl(0) = "0" Then
                     FnAssignToDS(dsOM1, "APPROVE", "Y")
-                    FnAssignToDS(dsOM1, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsOM1, "SENDTOEDIT", "N")
                     FnAssignToDS(dsOM1, "REJECT", "N")
                     FnAssignToDS(dsOM1, "LSTMODDT", strLogDt)
                     FnAssignToDS(dsOM1, "LSTMODBY", strUsrID)
@@ -587,6 +587,8 @@ Public Class OM_IRBucketEnt
                         Else
                             SysMsgID = "Err014"
                         End If
+                    Else
+                        SysMsgID = "Err014"
                     End If
                 Else
                     If ReturnArr(0) = "2" Then

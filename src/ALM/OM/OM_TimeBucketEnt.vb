@@ -552,7 +552,7 @@ Public Class OM_TimeBucketEnt
                 strFvalsa = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strFvalsa(0) = "0" Then
                     FnAssignToDS(dsTmp, "APPROVE", "Y")
-                    FnAssignToDS(dsTmp, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTmp, "SENDTOEDIT", "N")
                     FnAssignToDS(dsTmp, "REJECT", "N")
                     FnAssignToDS(dsTmp, "LSTMODDT", strLogDt)
                     FnAssignToDS(dsTmp, "LSTMODBY", strUsrID)
@@ -680,6 +680,8 @@ Public Class OM_TimeBucketEnt
                         Else
                             strErrorID = "Err014"
                         End If
+                    Else
+                        strErrorID = "Err014"
                     End If
                 Else
                     ' Status "2" gets P014 but is turned into "-1", so the transaction still
@@ -1331,9 +1333,10 @@ Public Class OM_TimeBucketEnt
                             strFvals(0) = "-1"
                             If Oprtn = "U" Or Oprtn = "M" Then
                                 Dim dsStat As New DataSet
-                                strFvals = objDAL.Func_SAM_sSlabRecdStat(strUnqID, dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID"))
-                                If strFvals(0) <> "0" Then
-                                    dsStat = objTTDepr.FnXMLToDS(strFvals(1), "")
+                                Dim strStat() As String
+                                strStat = objDAL.Func_SAM_sSlabRecdStat(strUnqID, dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID"))
+                                If strStat(0) <> "0" Then
+                                    dsStat = objTTDepr.FnXMLToDS(strStat(1), "")
                                     If dsStat.Tables.Count > 0 Then
                                         If dsStat.Tables(0).Rows.Count > 0 Then
                                             objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsStat.Tables(0).Rows(0)("SendToEdit"))
