@@ -174,7 +174,7 @@ Public Class OM_IRBucketEnt
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
             strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang") 'BRW038
+            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
 
             ' Operation tags not listed here return an array whose elements are all Nothing.
@@ -205,7 +205,7 @@ Public Class OM_IRBucketEnt
             strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evLogDt")
             strDatetime = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang") 'BRW038
+            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
             strTName = "ALM_tIRBktEnt"
 
@@ -388,7 +388,7 @@ Public Class OM_IRBucketEnt
             ReDim ResArr(2)
             ReDim retArr2(2)
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang") 'BRW038
+            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
             Dim Slab As String = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
             strScrMVal = Slab
@@ -454,7 +454,7 @@ Public Class OM_IRBucketEnt
                     ReturnDetl = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                     If ReturnDetl(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P027", "Error", _
-                    objTTDepr.FNReadResource("P027", strLang, "MSG"), "") 'BRW038
+                    objTTDepr.FNReadResource("P027", strLang, "MSG"), "")
                     Else
                         ReturnDetl(1) = StrErrMsg
                     End If
@@ -480,8 +480,8 @@ Public Class OM_IRBucketEnt
                     FnAssignToDS(dsOM1, "LSTMODDT", strLogDt)
                     FnAssignToDS(dsOM1, "LSTMODBY", strUsrID)
                 End If
-                objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted) 'BRW027
-                strTxnFlg = "Y" 'BRW027
+                objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                strTxnFlg = "Y"
                 ReturnDetl = objDAL.FnUPDSlabInfo(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM1, StrErrMsg), AllowOverride)
                 If ReturnDetl(0) = "-1" Then
                     StrErrMsg = ReturnDetl(1)
@@ -541,8 +541,8 @@ Public Class OM_IRBucketEnt
             strUnqID = strMnuID & strUsrID & strLogDt
             strScrMVal = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
             With objUnAuth
-                objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted) 'BRW027
-                strTxnFlg = "Y" 'BRW027
+                objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                strTxnFlg = "Y"
                 ReturnArr = .FnApprove(strUnqID, strMnuID, strScrMVal, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"), strUsrID, strLogDt)
                 ' "1" means the pending entry may be applied. The codes "2" to "5" each pick their
                 ' own message, and only "2" is turned into success and committed; the others roll
@@ -640,7 +640,7 @@ Public Class OM_IRBucketEnt
             strScrMVal = Slab
 
             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
-            strTxnFlg = "Y" 'BRW027
+            strTxnFlg = "Y"
             ' Any result other than "0" counts as the pending entry being rejected. The record
             ' itself is then flagged REJECT = "Y".
             retArr2 = objUnAuth.FnReject(strUnqID, strMnuID, strScrMVal, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"))
@@ -658,7 +658,7 @@ Public Class OM_IRBucketEnt
                 objTxn.FuncCommitTransaction(strUnqID)
                 strTxnFlg = "N"
             Else
-                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Err006", "Error", objTTDepr.FNReadResource("Err006", strLang, "MSG"), "") 'BRW038
+                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Err006", "Error", objTTDepr.FNReadResource("Err006", strLang, "MSG"), "")
                 objTxn.FuncRollbackTransaction(strUnqID)
                 strTxnFlg = "N"
             End If
@@ -691,8 +691,8 @@ Public Class OM_IRBucketEnt
             strUnqID = strMnuID & strUsrID & strLogDt
             DraftId = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             objTxn.FuncCreateConnection(strUnqID, strConn)
-            objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted) 'BRW027
-            strTxnFlg = "Y" 'BRW027
+            objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+            strTxnFlg = "Y"
             With objDrafts
                 ' An empty HDU_PK_ID means no draft exists yet, so one is inserted; otherwise the
                 ' draft with that key is overwritten.
