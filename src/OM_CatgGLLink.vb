@@ -923,7 +923,7 @@ Public Class OM_CatgGLLink
             Dim intRangeLn As Integer
             For intRangeLn = 0 To DSet.Tables(0).Rows.Count - 1
                 If Not ItmVal = "" Then
-                    DSet.Tables(0).Rows(intRangeLn).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(intRangeLn).Item(ItmName) = ItmVal
                 End If
             Next
         Catch ex As Exception

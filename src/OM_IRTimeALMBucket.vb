@@ -268,7 +268,7 @@ Public Class OM_IRTimeALMBucket
                     If StrRet(0) = 0 Then
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P027", "PROCESS", objtll.FNReadResource("P027", strLang, "MSG"), "")
                         StrLclRet(1) = strerrmsg
-                        StrLclRet(0) = CStr(0)
+                        StrLclRet(0) = "0"
                     End If
                 End If
 
@@ -778,7 +778,7 @@ Public Class OM_IRTimeALMBucket
             DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
 
             For intIdx As Integer = 0 To DSet.Tables(0).Rows.Count - 1
-                If ItmVal <> "" Then DSet.Tables(0).Rows(intIdx)(ItmName) = ItmVal.ToString
+                If ItmVal <> "" Then DSet.Tables(0).Rows(intIdx)(ItmName) = ItmVal
             Next
         Catch ex As Exception
             Throw

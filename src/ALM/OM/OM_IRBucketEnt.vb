@@ -283,9 +283,8 @@ Public Class OM_IRBucketEnt
             Dim NewDS As New DataSet
             Dim ReturnArr(2) As String
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            ' A string index is converted to Integer, so "0" addresses element 0. The request is
-            ' echoed back unchanged.
-            ReturnArr("0") = "-1"
+            ' The request is echoed back unchanged.
+            ReturnArr(0) = "-1"
             ReturnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return ReturnArr
         Catch ex As Exception
@@ -302,7 +301,7 @@ Public Class OM_IRBucketEnt
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' The operating branch is filled from the session before the page is first returned.
             dsOM.Tables("TBLCONTROL").Rows(0).Item("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
-            ReturnArr("0") = "-1"
+            ReturnArr(0) = "-1"
             ReturnArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return ReturnArr
         Catch ex As Exception
@@ -738,7 +737,7 @@ Public Class OM_IRBucketEnt
             DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
             For IntCnt = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(IntCnt).Item(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(IntCnt).Item(ItmName) = ItmVal
                 End If
             Next
         Catch
@@ -826,7 +825,7 @@ Public Class OM_IRBucketEnt
                                      strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
                                     ' "1" means the value was already taken. One more value is
                                     ' fetched and reserved, with no further retry.
-                                    If objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Changed") = "1" Then
+                                    If objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Changed") = "1" Then
                                         strGetNextVal = .GetNextValue(UniqueId, strPurpose, strPrefix, strSufix, strBranchID)
                                         dsGetNextVal = objTTDepr.FnXMLToDS(strGetNextVal)
                                         If dsGetNextVal.Tables.Count > 0 Then
@@ -835,12 +834,12 @@ Public Class OM_IRBucketEnt
                                                  strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
                                             End If
                                         End If
-                                        strAcctID = objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Value")
+                                        strAcctID = objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Value")
                                     Else
-                                        strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                        strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                     End If
                                 Else
-                                    strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                    strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                 End If
                             End If
                         End If
@@ -857,7 +856,7 @@ Public Class OM_IRBucketEnt
                                     If Right(strOprn, 1) = "C" Then
                                         strSetCurrentVal = .SetNextValue(UniqueId, _
                                          dsGetNextVal.Tables(0).Rows(0).Item("Value"), strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
-                                        If objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Changed") = "1" Then
+                                        If objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Changed") = "1" Then
                                             strGetNextVal = .GetNextValue(UniqueId, strPurpose, strPrefix, strSufix, strBranchID)
                                             dsGetNextVal = objTTDepr.FnXMLToDS(strGetNextVal)
                                             If dsGetNextVal.Tables.Count > 0 Then
@@ -866,12 +865,12 @@ Public Class OM_IRBucketEnt
                                                      strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
                                                 End If
                                             End If
-                                            strAcctID = objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Value")
+                                            strAcctID = objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Value")
                                         Else
-                                            strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                            strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                         End If
                                     Else
-                                        strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                        strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                     End If
                                 End If
                             End If
@@ -889,7 +888,7 @@ Public Class OM_IRBucketEnt
                                 If Right(strOprn, 1) = "C" Then
                                     strSetCurrentVal = .SetNextValue(UniqueId, dsGetNextVal.Tables(0).Rows(0).Item("Value"), _
                                      strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
-                                    If objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Changed") = "1" Then
+                                    If objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Changed") = "1" Then
                                         strGetNextVal = .GetNextValue(UniqueId, strPurpose, strPrefix, strSufix, strBranchID)
                                         dsGetNextVal = objTTDepr.FnXMLToDS(strGetNextVal)
                                         If dsGetNextVal.Tables.Count > 0 Then
@@ -898,12 +897,12 @@ Public Class OM_IRBucketEnt
                                                  strPurpose, dsGetNextVal.Tables(0).Rows(0).Item("ErrMsg"), strBranchID)
                                             End If
                                         End If
-                                        strAcctID = objTTDepr.FnXMLToDS(CStr(strSetCurrentVal)).Tables(0).Rows(0).Item("Value")
+                                        strAcctID = objTTDepr.FnXMLToDS(strSetCurrentVal).Tables(0).Rows(0).Item("Value")
                                     Else
-                                        strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                        strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                     End If
                                 Else
-                                    strAcctID = objTTDepr.FnXMLToDS(CStr(strGetNextVal)).Tables(0).Rows(0).Item("Value")
+                                    strAcctID = objTTDepr.FnXMLToDS(strGetNextVal).Tables(0).Rows(0).Item("Value")
                                 End If
                             End If
                         End If

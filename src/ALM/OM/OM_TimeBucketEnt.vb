@@ -729,7 +729,7 @@ Public Class OM_TimeBucketEnt
             DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
             For Count As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
-                    DSet.Tables(0).Rows(Count)(ItmName) = ItmVal.ToString
+                    DSet.Tables(0).Rows(Count)(ItmName) = ItmVal
                 End If
             Next
 
