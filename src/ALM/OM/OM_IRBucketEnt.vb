@@ -119,7 +119,6 @@ Public Class OM_IRBucketEnt
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim ReturnArr(2) As String
-            Dim Slab As String
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             strScrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -129,8 +128,7 @@ Public Class OM_IRBucketEnt
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
             strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
-            Slab = dsOM.Tables("ALM_tIRBktEnt").Rows(0)("IRBktID")
-            strScrMVal = Slab
+            strScrMVal = dsOM.Tables("ALM_tIRBktEnt").Rows(0)("IRBktID")
             ' objTxn registers the connection and transaction under this key, so every objTxn call
             ' for the request must pass the same value: menu + user + date-time.
             strUnqID = strMnuID & strUsrID & strLogDt
@@ -389,8 +387,7 @@ Public Class OM_IRBucketEnt
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            Dim Slab As String = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
-            strScrMVal = Slab
+            strScrMVal = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
             strKeyID = dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             strslabdet = ""
             dsOM1 = dsOM.Copy
@@ -635,8 +632,7 @@ Public Class OM_IRBucketEnt
             dsReject = New DataSet
             retArr2 = New String(2) {}
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
-            Dim Slab As String = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
-            strScrMVal = Slab
+            strScrMVal = dsOM.Tables("ALM_tIRBktEnt").Rows(0).Item("IRBktID")
 
             objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = "Y"
@@ -749,7 +745,6 @@ Public Class OM_IRBucketEnt
 #Region "Common Function Seq"
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
         Try
-            Dim SeqStr As String
             Dim objSeqDs As New DataSet
             Dim SeqNo As New DataSet
             ' When the generator returns no table or no row, the function ends without Return and
@@ -757,8 +752,7 @@ Public Class OM_IRBucketEnt
             objSeqDs = objTTDepr.FnXMLToDS(objSeqGen.GetNextValue(strUniqueID, strPurpose, strBrID))
             If objSeqDs.Tables.Count > 0 Then
                 If objSeqDs.Tables(0).Rows.Count > 0 Then
-                    SeqStr = objSeqDs.Tables(0).Rows(0).Item("Value")
-                    Return SeqStr
+                    Return objSeqDs.Tables(0).Rows(0).Item("Value")
                 End If
             End If
 
@@ -1295,15 +1289,13 @@ Public Class OM_IRBucketEnt
     Private Function FnSlabDetails(ByVal dsslab As DataSet) As String
         Dim result As String
         Try
-            Dim slab1, slab2, slab3, slab4, slab5, slab6, per1, per2, slabdet As String
+            Dim slab1, slab2, slab3, slab4, slab5, slab6, per1, per2 As String
             ' Both limits must be present, because DBNull cannot be converted to String and
             ' throws. Example: 2.5 and 5 give "2.5 - 5 Percent".
             per1 = dsslab.Tables(0).Rows(0).Item("LowerLmtPerc")
             per2 = dsslab.Tables(0).Rows(0).Item("UpperLmtPerc")
 
-            slabdet = per1 & " - " & per2 & " Percent"
-
-            Return slabdet
+            Return per1 & " - " & per2 & " Percent"
         Catch
             Throw
         End Try

@@ -180,7 +180,6 @@ Public Class OM_TimeBucketEnt
     ''' </summary>
     Public Function FnFetchFrmDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
-        Dim strMval As String
         Dim strFvals(2) As String
         Try
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -194,8 +193,7 @@ Public Class OM_TimeBucketEnt
             strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
             ' Read before the connection opens. The input must hold ALM_tTimeBktEnt with at least
             ' one row.
-            strMval = dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID")
-            strScrMVal = strMval
+            strScrMVal = dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID")
             strUnqID = strMnuID & strUsrID & strLogDt
             strConn = objBConfg.GetCnStr()
             objTxn.FuncCreateConnection(strUnqID, strConn)
@@ -451,7 +449,7 @@ Public Class OM_TimeBucketEnt
             Dim dsTmp, dsDup As New DataSet
             Dim strFvalsa(2) As String
             Dim strFvals(2), strFvalsMsg(2) As String
-            Dim strArryFields, strMsg As String
+            Dim strMsg As String
 
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
@@ -513,9 +511,7 @@ Public Class OM_TimeBucketEnt
                     strMsg = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrCaptnSchema, "ALM_tTimeBktEnt", "TimeBktID")
                     ' The caption is passed twice to fill the two parameters of the P010 text. The
                     ' new ID is then appended after " : ".
-                    strArryFields = strMsg & "|" & strMsg
-
-                    strMsg = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strArryFields, objTTDepr.FNReadResource("P010", strLang, "MSG"))
+                    strMsg = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strMsg & "|" & strMsg, objTTDepr.FNReadResource("P010", strLang, "MSG"))
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", strMsg & " : " & strslabID, "")
 
                 End If
@@ -842,14 +838,13 @@ Public Class OM_TimeBucketEnt
     ''' </summary>
     Private Function FnGenID(ByVal strUniqueID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
         Try
-            Dim dsData, dsID As New DataSet, strVal As String
+            Dim dsData, dsID As New DataSet
 
             With objSeqGen
                 dsData = objTTDepr.FnXMLToDS(.GetNextValue(strUniqueID, strPurpose, strBrID), "")
                 If dsData.Tables.Count > 0 Then
                     If dsData.Tables(0).Rows.Count > 0 Then
-                        strVal = dsData.Tables(0).Rows(0)("Value")
-                        Return strVal
+                        Return dsData.Tables(0).Rows(0)("Value")
                     End If
                 End If
             End With
@@ -1371,7 +1366,7 @@ Public Class OM_TimeBucketEnt
     ''' </summary>
     Private Function FnSlabDetails(ByVal dsslab As DataSet) As String
         Try
-            Dim Lyr, Lmn, Ldys, Uyrs, Umns, Udys, strslabdetl, Ldet, Udet As String
+            Dim Lyr, Lmn, Ldys, Uyrs, Umns, Udys, Ldet, Udet As String
             Lyr = dsslab.Tables(0).Rows(0)("LowerLmtYrs")
             Lmn = dsslab.Tables(0).Rows(0)("LowerLmtMns")
             Ldys = dsslab.Tables(0).Rows(0)("LowerLmtDays")
@@ -1432,8 +1427,7 @@ Public Class OM_TimeBucketEnt
                     Udet = "0"
                 End If
             End If
-            strslabdetl = Ldet & " - " & Udet
-            Return strslabdetl
+            Return Ldet & " - " & Udet
 
         Catch ex As Exception
             Throw
