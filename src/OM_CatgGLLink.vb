@@ -8,7 +8,7 @@ Imports System.Environment
 Imports WELNONO.DAL_WELNONO
 Imports WELNONO.WELNONOGEN
 Imports WELNONOFRW.FRW.TTDeveloper
-Imports WelnoNo.BL_Address
+Imports WELNONO.BL_Address
 #End Region
 ''' <summary>
 ''' Screen object for linking GL categories to heads. Request values live in instance fields that
@@ -20,7 +20,6 @@ Public Class OM_CatgGLLink
     Dim objxml As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Dim objsys As New DAL_WELNONO.clsWELNONO
     Dim objWELNONOGEN As New WELNONOGEN.clsWELNONOGEN
-    Dim objtheysdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Dim objdraft As New WELNONOFRW.FRW.TTDraft.DAL_Draft
     Dim objuna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Private objbl As New BL_CatgGLLink
@@ -83,18 +82,17 @@ Public Class OM_CatgGLLink
     Public Function FnSetToDB(ByVal strXml As String, Optional ByVal blnAllowOverride As String = "false") As String()
 
         Dim strapp As String
-        Dim intstatus As Integer
-        Dim strstatus As String
+        Dim intcnt As Integer
         Dim strunauth As String
         Dim strDelRows As String
-        Dim dsrecreject As DataSet
+        Dim dsapproval As DataSet
         Dim dstem As DataSet
         Try
 
             colparam = New Collection
             strtxnflag = ""
             dsby = New DataSet
-            Dim dsGB As New DataSet
+            Dim dsDelRows As New DataSet
 
             ' Every value read below comes from colnEntVar and ds as filled by this call.
             objxml.FuncGetXMLString(strXml, colnEntVar, ds, strerrmsg, _ScrXmlSchema)
@@ -251,7 +249,7 @@ Public Class OM_CatgGLLink
                         ' Read before the transaction so the deleted-rows value can be replaced
                         ' further down.
                         strDelRows = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows")
-                        dsGB = objtll.FnXMLToDS(strDelRows, "")
+                        dsDelRows = objtll.FnXMLToDS(strDelRows, "")
                         FnAssignToDS(dsom, "LSTMODDT", strDatetime)
                         FnAssignToDS(dsom, "LSTMODBY", strCrtdBy)
                         FnAssignToDS(dsGrdDtls, "LSTMODDT", strDatetime)
@@ -274,8 +272,7 @@ Public Class OM_CatgGLLink
                             FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
 
                             If Not strDelRows = "" Then
-                                ' dsGB holds the deleted rows read above.
-                                dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsGB)
+                                dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
                             End If
 
                             'Making Grid data in Attribute format
@@ -284,8 +281,7 @@ Public Class OM_CatgGLLink
 
                             ' The DAL takes these flags by position. Here it receives "N","Y"; the
                             ' pending path passes "Y","N", reject passes "R","N" and approve
-                            ' passes "N","Y". The local variable names differ between call sites,
-                            ' so read the values.
+                            ' passes "N","Y".
                             StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strunauth, strapp)
 
                         Else
@@ -305,7 +301,7 @@ Public Class OM_CatgGLLink
                             ' built from that for the unauth entry.
                             ds.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnDSToXML(dsGrdTp)
                             If Not strDelRows = "" Then
-                                dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsGB)
+                                dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
                             End If
 
                             ' dsom gets the grid with audit columns; ds keeps the "U" copy without
@@ -320,9 +316,9 @@ Public Class OM_CatgGLLink
                             If StrRet(0) = "0" Then
 
 
-                                strapp = "Y"
-                                strstatus = "N"
-                                StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strapp, strstatus)
+                                strunauth = "Y"
+                                strapp = "N"
+                                StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strunauth, strapp)
 
                                 If StrLclRet(0) = "-1" Then
 
@@ -351,9 +347,9 @@ Public Class OM_CatgGLLink
                                     End If
                                 End If
                             Else
-                                strapp = "Y"
-                                strstatus = "N"
-                                StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strapp, strstatus)
+                                strunauth = "Y"
+                                strapp = "N"
+                                StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strunauth, strapp)
                                 If StrLclRet(0) = "-1" Then
                                     StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strscreenxml, strCrtdBy, strDatetime)
 
@@ -439,7 +435,7 @@ Public Class OM_CatgGLLink
                 StrLclRet = objuna.FnReject(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
                 strunauth = "R"
-                strstatus = "N"
+                strapp = "N"
 
                 If Not StrLclRet(0) = "0" Then
 
@@ -453,7 +449,7 @@ Public Class OM_CatgGLLink
                     dsGrdTp1 = dsGrdDtls.Copy
 
                     dsom1.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp1)
-                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom1, strerrmsg), blnAllowOverride, strunauth, strstatus)
+                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom1, strerrmsg), blnAllowOverride, strunauth, strapp)
                 End If
 
                 If StrLclRet(0) = "-1" Then
@@ -479,12 +475,12 @@ Public Class OM_CatgGLLink
                 StrLclRet = objuna.FnApprove(struniqueid, strMenuID, strScrMnVal, stroprbrid, strCrtdBy, strDatetime)
 
                 If StrLclRet(0) = "1" Then
-                    dsrecreject = New DataSet
+                    dsapproval = New DataSet
                     dstem = New DataSet
                     ' StrLclRet(1) holds one row. Column 0 is the stored screen XML, and columns 1
                     ' onward are approval values copied onto the record and every grid row.
-                    dsrecreject = objtll.FnXMLToDS(StrLclRet(1), "")
-                    dstem = objtll.FnXMLToDS(dsrecreject.Tables(0).Rows(0).Item(0), "")
+                    dsapproval = objtll.FnXMLToDS(StrLclRet(1), "")
+                    dstem = objtll.FnXMLToDS(dsapproval.Tables(0).Rows(0).Item(0), "")
                     ' The stored screen replaces the incoming one, so the returned XML shows the
                     ' record that was approved.
                     ds = dstem.Copy
@@ -493,15 +489,15 @@ Public Class OM_CatgGLLink
                     dsadd = objtll.FnXMLToDS(dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml"), "")
                     ' The loop starts at 1 because column 0 is the screen XML itself, not a value
                     ' to stamp.
-                    For intstatus = 1 To dsrecreject.Tables(0).Columns.Count - 1
-                        FnAssignToDS(dsom, dsrecreject.Tables(0).Columns(intstatus).ToString, dsrecreject.Tables(0).Rows(0).Item(intstatus))
+                    For intcnt = 1 To dsapproval.Tables(0).Columns.Count - 1
+                        FnAssignToDS(dsom, dsapproval.Tables(0).Columns(intcnt).ToString, dsapproval.Tables(0).Rows(0).Item(intcnt))
                     Next
                     FnAssignToDS(dsom, "Approve", "Y")
                     FnAssignToDS(dsom, "Reject", "N")
                     FnAssignToDS(dsom, "SendToEdit", "N")
 
                     strDelRows = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows")
-                    dsGB = objtll.FnXMLToDS(strDelRows, "")
+                    dsDelRows = objtll.FnXMLToDS(strDelRows, "")
 
                     strGrdDtls = dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml")
                     dsGrdDtls = objtll.FnXMLToDS(strGrdDtls, "")
@@ -510,21 +506,21 @@ Public Class OM_CatgGLLink
                     FnAssignToDS(dsGrdDtls, "Reject", "N")
                     FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
 
-                    For intstatus = 1 To dsrecreject.Tables(0).Columns.Count - 1
-                        FnAssignToDS(dsGrdDtls, dsrecreject.Tables(0).Columns(intstatus).ToString, dsrecreject.Tables(0).Rows(0).Item(intstatus))
+                    For intcnt = 1 To dsapproval.Tables(0).Columns.Count - 1
+                        FnAssignToDS(dsGrdDtls, dsapproval.Tables(0).Columns(intcnt).ToString, dsapproval.Tables(0).Rows(0).Item(intcnt))
                     Next
 
 
                     If Not strDelRows = "" Then
-                        dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsGB)
+                        dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
                     End If
                     dsom.Tables("TBLCONTROL").Rows(0).Item("CatgHeadLnk_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
 
-                    strapp = "N"
-                    strunauth = "Y"
-                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strapp, strunauth)
+                    strunauth = "N"
+                    strapp = "Y"
+                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strunauth, strapp)
                     If StrLclRet(0) = "-1" Then
                         ' Runs only after the master update succeeds. A failure rolls back the
                         ' update too.
@@ -689,8 +685,8 @@ Public Class OM_CatgGLLink
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                             Return StrLclRet
                         ElseIf Not StrLclRet(0) = "0" Then
-                            dss = objtheysdll.FnXMLToDS(StrLclRet(1), "")
-                            dss1 = objtheysdll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
+                            dss = objtll.FnXMLToDS(StrLclRet(1), "")
+                            dss1 = objtll.FnXMLToDS(dss.Tables(0).Rows(0).Item(0), "")
                             If dss1.Tables(0).Rows.Count > 0 Then
 
                                 objsys.FnReturnRecStatusEnt(struniqueid, strLang, strMenuID, strScrMnVal, colnEntVar, strmode, stroprbrid, "N", "N")
@@ -861,7 +857,7 @@ Public Class OM_CatgGLLink
             struniqueid = strCrtdBy & strMenuID & strDatetime
 
             ds = objsys.FnRtnListItem(struniqueid, strpurpose, colKey, colDesc)
-            Return objtheysdll.FnDSToXML(ds)
+            Return objtll.FnDSToXML(ds)
         Catch ex As Exception
             Throw
         Finally
