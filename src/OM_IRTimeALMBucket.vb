@@ -20,7 +20,6 @@ Public Class OM_IRTimeALMBucket
     Dim objxml As New clsXMLMessage
     Dim objsys As New clsWELNONO
     Dim objWELNONOGEN As New clsWELNONOGEN
-    Dim objtheysdll As New StrManip
     Dim objdraft As New DAL_Draft
     Dim objuna As New TTUnAuthorized
     Dim objbl As New BL_IRTimeALMBucket
@@ -103,7 +102,7 @@ Public Class OM_IRTimeALMBucket
             colparam = New Collection
             strtxnflag = ""
             dsby = New DataSet
-            Dim dsgrddtl As New DataSet
+            Dim dsDelRows As New DataSet
             Dim strDelrow As String
             objxml.FuncGetXMLString(strXml, colnEntVar, ds, strerrmsg, _ScrXmlSchema)
             'retrieve entity values from xml message
@@ -153,7 +152,7 @@ Public Class OM_IRTimeALMBucket
 
                     dsGrdTp = dsGrdDtls.Copy
                     strDelrow = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows")
-                    dsgrddtl = objtll.FnXMLToDS(strDelrow, "")
+                    dsDelRows = objtll.FnXMLToDS(strDelrow, "")
 
                     ' Audit values go to both the header and the grid, so rows carry who changed
                     ' them and when.
@@ -168,21 +167,21 @@ Public Class OM_IRTimeALMBucket
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strtxnflag = "Y"
 
-                    Dim strAuthreqd, strsenttoedit As String
+                    Dim strAuthreqd, strApprove As String
                     ' "0" writes the record approved at once and creates no pending record. Any
                     ' other result sends it for authorisation.
                     If strchkapp(0) = "0" Then
                         strAuthreqd = "N"
-                        strsenttoedit = "Y"
+                        strApprove = "Y"
                         FnAssignToDS(dsom, "Approve", "Y")
                         FnAssignToDS(dsom, "SendToEdit", "N")
                         FnAssignToDS(dsGrdDtls, "Approve", "Y")
                         FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
-                        If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsgrddtl)
+                        If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
                         ds.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
                         dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
 
-                        StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strsenttoedit)
+                        StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strApprove)
                     Else
                         ' Every grid row is marked "U" in the copy that goes into the pending
                         ' screen XML and the response. dsGrdDtls, which goes to the data layer,
@@ -197,7 +196,7 @@ Public Class OM_IRTimeALMBucket
                         FnAssignToDS(dsGrdDtls, "SendToEdit", "Y")
 
                         ds.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnDSToXML(dsGrdTp)
-                        If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsgrddtl)
+                        If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
 
                         dstmp = dsGrdDtls.Copy
                         dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dstmp)
@@ -208,8 +207,8 @@ Public Class OM_IRTimeALMBucket
                         StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                         If StrRet(0) = "0" Then 'zero record in unathorized table
                             strAuthreqd = "Y"
-                            strsenttoedit = "N"
-                            StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strsenttoedit)
+                            strApprove = "N"
+                            StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strApprove)
                             If StrLclRet(0) = "-1" Then
                                 ' With a parent menu set, a pending record for the parent is
                                 ' inserted first when none exists, using _ParentXML. If that
@@ -239,8 +238,8 @@ Public Class OM_IRTimeALMBucket
                             End If
                         Else
                             strAuthreqd = "Y"
-                            strsenttoedit = "N"
-                            StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strsenttoedit)
+                            strApprove = "N"
+                            StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strApprove)
                             If StrLclRet(0) = "-1" Then
                                 StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strscreenxml, strCrtdBy, strDatetime)
                             End If
@@ -318,9 +317,9 @@ Public Class OM_IRTimeALMBucket
                 strtxnflag = "Y"
                 StrLclRet = objuna.FnReject(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
-                Dim strapp, strreject As String
-                strapp = "R"
-                strreject = "N"
+                Dim strAuthreqd, strApprove As String
+                strAuthreqd = "R"
+                strApprove = "N"
                 ' The data write runs only when FnReject did not return "0". A "0" result falls to
                 ' E001 and a rollback.
                 If StrLclRet(0) <> "0" Then
@@ -336,7 +335,7 @@ Public Class OM_IRTimeALMBucket
 
                     ' The last two arguments are positional. Here they are "R" and "N", while the
                     ' save and approve branches pass their own pairs in the same two slots.
-                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsgriddet1, strerrmsg), blnAllowOverride, strapp, strreject)
+                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsgriddet1, strerrmsg), blnAllowOverride, strAuthreqd, strApprove)
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
@@ -360,48 +359,48 @@ Public Class OM_IRTimeALMBucket
                 ' success without a data write. "3", "4" and "5" map to messages and roll back.
                 StrLclRet = objuna.FnApprove(struniqueid, strMenuID, strScrMnVal, stroprbrid, strCrtdBy, strDatetime)
                 If StrLclRet(0) = "1" Then
+                    Dim dsapproval As New DataSet
                     Dim dstmpScreen As New DataSet
-                    Dim dstmpgriddet As New DataSet
                     ' The approve result wraps the stored screen XML in the first cell of its
                     ' first row.
-                    dstmpScreen = objtll.FnXMLToDS(StrLclRet(1), "")
-                    dstmpgriddet = objtll.FnXMLToDS(dstmpScreen.Tables(0).Rows(0)(0), "")
+                    dsapproval = objtll.FnXMLToDS(StrLclRet(1), "")
+                    dstmpScreen = objtll.FnXMLToDS(dsapproval.Tables(0).Rows(0)(0), "")
                     ' The response is built from the stored pending copy, so the approver gets
                     ' back the data that was approved.
-                    ds = dstmpgriddet.Copy
-                    dsom = dstmpgriddet.Copy
+                    ds = dstmpScreen.Copy
+                    dsom = dstmpScreen.Copy
                     dsadd = objtll.FnXMLToDS(dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml"), "")
                     Dim intcnt As Integer
                     ' Column 0 holds the stored screen XML and is skipped; every other column of
                     ' that row is added to dsom and to the grid. FnAssignToDS adds a new column
                     ' each time, so the row must not share a name with a column the tables already
                     ' have, or with Approve, Reject or SendToEdit added below, or the add throws.
-                    For intcnt = 1 To dstmpScreen.Tables(0).Columns.Count - 1
-                        FnAssignToDS(dsom, dstmpScreen.Tables(0).Columns(intcnt).ToString, dstmpScreen.Tables(0).Rows(0)(intcnt))
+                    For intcnt = 1 To dsapproval.Tables(0).Columns.Count - 1
+                        FnAssignToDS(dsom, dsapproval.Tables(0).Columns(intcnt).ToString, dsapproval.Tables(0).Rows(0)(intcnt))
                     Next
                     FnAssignToDS(dsom, "Approve", "Y")
                     FnAssignToDS(dsom, "Reject", "N")
                     FnAssignToDS(dsom, "SendToEdit", "N")
                     strDelrow = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows")
-                    dsgrddtl = objtll.FnXMLToDS(strDelrow, "")
+                    dsDelRows = objtll.FnXMLToDS(strDelrow, "")
 
                     strGrdDtls = dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml")
                     dsGrdDtls = objtll.FnXMLToDS(strGrdDtls, "")
                     FnAssignToDS(dsGrdDtls, "Approve", "Y")
                     FnAssignToDS(dsGrdDtls, "Reject", "N")
                     FnAssignToDS(dsGrdDtls, "SendToEdit", "N")
-                    For intcnt = 1 To dstmpScreen.Tables(0).Columns.Count - 1
-                        FnAssignToDS(dsGrdDtls, dstmpScreen.Tables(0).Columns(intcnt).ToString, dstmpScreen.Tables(0).Rows(0)(intcnt))
+                    For intcnt = 1 To dsapproval.Tables(0).Columns.Count - 1
+                        FnAssignToDS(dsGrdDtls, dsapproval.Tables(0).Columns(intcnt).ToString, dsapproval.Tables(0).Rows(0)(intcnt))
                     Next
-                    If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsgrddtl)
+                    If strDelrow <> "" Then dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_DelRows") = objtll.FnXMLInAttrFrmt(dsDelRows)
                     dsom.Tables("TBLCONTROL").Rows(0)("GrdTimeBkt_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    Dim strforce, strApprove As String
-                    strforce = "N"
+                    Dim strAuthreqd, strApprove As String
+                    strAuthreqd = "N"
                     strApprove = "Y"
                     ' For approval the two positional flags are "N" and "Y".
-                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strforce, strApprove)
+                    StrLclRet = objdal.FuncUpdCataData(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strAuthreqd, strApprove)
 
                     ' The pending record is removed only after the data write succeeds. Both run
                     ' in one transaction, so a rollback keeps the pending record.
@@ -556,8 +555,8 @@ Public Class OM_IRTimeALMBucket
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                         Return StrLclRet
                     ElseIf StrLclRet(0) <> "0" Then
-                        dss = objtheysdll.FnXMLToDS(StrLclRet(1), "")
-                        dstmpScreen = objtheysdll.FnXMLToDS(dss.Tables(0).Rows(0)(0), "")
+                        dss = objtll.FnXMLToDS(StrLclRet(1), "")
+                        dstmpScreen = objtll.FnXMLToDS(dss.Tables(0).Rows(0)(0), "")
                         If dstmpScreen.Tables(0).Rows.Count > 0 Then
                             ' The fourth-from-last argument is "N" here and "Y" when loading from
                             ' the data table, which marks where the record came from.
@@ -726,7 +725,7 @@ Public Class OM_IRTimeALMBucket
             struniqueid = strCrtdBy + strMenuID + strDatetime
 
             ds = objsys.FnRtnListItem(struniqueid, strpurpose, collect, collect1)
-            Return objtheysdll.FnDSToXML(ds)
+            Return objtll.FnDSToXML(ds)
         Catch ex As Exception
             Throw
         End Try
