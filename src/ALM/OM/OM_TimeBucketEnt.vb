@@ -1041,7 +1041,7 @@ Public Class OM_TimeBucketEnt
     ''' priority over the master row.
     ''' </summary>
     Private Function FnFetchDetls(ByVal strUnqID As String, ByVal XMLstr As String) As String()
-        Dim CA_flg, snd_edit As String
+        Dim strApprove, strSndToEdit As String
         Try
             Dim dsDets As DataSet
             Dim dtMSTab, dtCOMTab, dtOPRTab, dtCONTab As DataTable
@@ -1050,7 +1050,7 @@ Public Class OM_TimeBucketEnt
 
             Dim strFvals(2) As String
             Dim strFvalsMsg() As String = New String(2) {}
-            Dim strMCAcID As Integer
+            Dim intTimeBktID As Integer
 
             ' Create new DataTable instances.
             dsDets = New DataSet
@@ -1061,12 +1061,11 @@ Public Class OM_TimeBucketEnt
             With objDAL
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
                 ''Assign ID
-                strMCAcID = dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID")
+                intTimeBktID = dsOM.Tables("ALM_tTimeBktEnt").Rows(0)("TimeBktID")
                 ' TimeBktID is converted to Integer here, so a non-numeric ID throws and leading
                 ' zeros are dropped (e.g. "0012" is used as 12).
-                strScrMVal = strMCAcID
+                strScrMVal = intTimeBktID
 
-                Dim ds35 As New DataSet
                 ' Copies are needed because a DataTable can belong to only one DataSet. Adding the
                 ' request's own tables to the new dsOM would throw.
                 dtCOMTab = dsOM.Tables("TBLCONTROLDEF").Copy
@@ -1082,7 +1081,7 @@ Public Class OM_TimeBucketEnt
                 ' And binds tighter than Or, so this reads (M with no queued version) Or (any tag
                 ' other than M).
                 If strOPRTN = "M" And strFvals(0) = "0" Or strOPRTN <> "M" Then
-                    strFvals = objDAL.Fngetdata(strUnqID, "N", strMCAcID, "")
+                    strFvals = objDAL.Fngetdata(strUnqID, "N", intTimeBktID, "")
                     If strFvals(0) <> "0" Then
                         dsDets = objTTDepr.FnXMLToDS(strFvals(1), "")
 
@@ -1100,11 +1099,11 @@ Public Class OM_TimeBucketEnt
                         dsOM.Tables("TBLCONTROL").Rows(0).Item("OprBrID") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID")
                         strFvals(0) = "-1"
                         ' Set only when the master row was found; otherwise both are passed unset.
-                        CA_flg = "Y"
-                        snd_edit = "N"
+                        strApprove = "Y"
+                        strSndToEdit = "N"
 
                         Dim dsMod As New DataSet
-                        strFvalsMsg = .Func_SAM_sSlabRecdStat(strUnqID, strMCAcID)
+                        strFvalsMsg = .Func_SAM_sSlabRecdStat(strUnqID, intTimeBktID)
                         If strFvalsMsg(0) <> "0" Then
                             dsMod = objTTDepr.FnXMLToDS(strFvalsMsg(1), "")
                             If dsMod.Tables.Count > 0 Then
@@ -1118,7 +1117,7 @@ Public Class OM_TimeBucketEnt
                         End If
                     End If
                 End If
-                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"), CA_flg, snd_edit)
+                objDALBSy.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"), strApprove, strSndToEdit)
                 strFvals(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 If strFvals(0) = "-1" Then
                     strFvalsMsg(0) = "-1"
@@ -1310,15 +1309,15 @@ Public Class OM_TimeBucketEnt
         Try
             Dim dsOTemp As New DataSet
             Dim strFvals(2) As String
-            Dim StrOpr, KeyVal As String
+            Dim DraftData, KeyVal As String
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             OprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrID")
             KeyVal = dsOM.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
             If DS.Tables.Count > 0 Then
                 If DS.Tables(0).Rows.Count > 0 Then
-                    StrOpr = DS.Tables(0).Rows(0)(0)
+                    DraftData = DS.Tables(0).Rows(0)(0)
                     DS = New DataSet
-                    DS = objTTDepr.FnXMLToDS(StrOpr, "")
+                    DS = objTTDepr.FnXMLToDS(DraftData, "")
                     If DS.Tables.Count > 0 Then
                         If DS.Tables(0).Rows.Count > 0 Then
                             dsOM = New DataSet
