@@ -9,8 +9,8 @@ Public Class DAComCon
     ''' Same values as System.Data.IsolationLevel, so callers may pass either.
     ''' </summary>
     Public Enum UdtTransactionLevel
-        ReadCommitted = 4096
-        Serializable = 1048576
+        ReadCommitted = IsolationLevel.ReadCommitted
+        Serializable = IsolationLevel.Serializable
     End Enum
 
     Private Shared ReadOnly Connections As New Dictionary(Of String, SqliteConnection)
