@@ -376,12 +376,12 @@ Public Class OM_IRBucketEnt
         Dim retArr2(2), ResArr(2) As String
         Dim i As Integer
         Dim SystemDateColumns As String
-        Dim returnDetl() As String
+        Dim ReturnDetl() As String
         Dim xmlstring As String
         Try
             dsOM1 = New DataSet
             dsSlabret = New DataSet
-            ReDim returnDetl(2)
+            ReDim ReturnDetl(2)
             ReDim ResArr(2)
             ReDim retArr2(2)
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
